@@ -385,7 +385,7 @@ Public Class Form1
 
 
     Protected Overloads Overrides Sub OnMouseDown(ByVal e As System.Windows.Forms.MouseEventArgs)
-        IsMouseDown = False
+        IsMouseDown = True
         MousePoint.X = e.X
         MousePoint.Y = e.Y
     End Sub
