@@ -125,6 +125,7 @@ Namespace Direct3D
 
         Public Sub Clear(flags As ClearFlags, color As Color, zdepth As Single, stencil As Integer)
             If backBuffer Is Nothing OrElse backBuffer.Size <> window.ClientSize Then
+                backBuffer?.Dispose()
                 backBuffer = New Bitmap(Math.Max(1, window.ClientSize.Width), Math.Max(1, window.ClientSize.Height))
             End If
             Using g = Graphics.FromImage(backBuffer)
