@@ -94,10 +94,12 @@ Public Class BaseModel
     Friend Function loadMesh(ByRef dev As Microsoft.DirectX.Direct3D.Device, ByVal filename As String) As Boolean
         Dim mtrlBuffer As ExtendedMaterial() = Nothing
         Try
+            Dim oldMesh As Mesh = m_mesh
             m_mesh = Mesh.FromFile(filename, MeshFlags.Managed, dev, mtrlBuffer)
+            If oldMesh IsNot Nothing Then oldMesh.Dispose()
 
             ' Materials and textures are built only on the first load. Later calls, such as after
-            ' a device reset, replace only m_mesh.
+            ' a device reset, replace only m_mesh and dispose the one before it.
             If meshTexture Is Nothing Then
                 ReDim meshTexture(mtrlBuffer.Length)
                 ReDim meshMaterial(mtrlBuffer.Length)

@@ -170,10 +170,16 @@ Namespace Direct3D
     Public Class BaseMesh
         Friend device As Device
         Friend subsetCount As Integer
+        Private disposed As Boolean
 
-        ' A subset number the file has no material for draws nothing.
+        ' A subset number the file has no material for draws nothing; a disposed mesh draws no more.
         Public Sub DrawSubset(attributeID As Integer)
+            If disposed Then Throw New ObjectDisposedException("Mesh")
             If attributeID < subsetCount Then device.DrawSubset(attributeID)
+        End Sub
+
+        Public Sub Dispose()
+            disposed = True
         End Sub
     End Class
 
