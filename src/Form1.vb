@@ -126,6 +126,7 @@ Public Class BaseModel
 
     Friend Function DrawModel(ByRef dev As Microsoft.DirectX.Direct3D.Device) As Boolean
 
+        If meshMaterial Is Nothing Then Return False
         dev.Transform.World = localMatrix
         Dim i As Integer
         For i = 0 To meshMaterial.Length - 1
@@ -302,7 +303,9 @@ Public Class Form1
         dev.RenderState.FogEnd = 150
         dev.RenderState.FogVertexMode = FogMode.Linear
 
-        meshPlane.loadMesh(dev, "fighter.x")
+        If Not meshPlane.loadMesh(dev, "fighter.x") Then
+            MessageBox.Show("Unable to load the mesh fighter.x.", "No mesh found")
+        End If
     End Sub
 
     ''' <summary>
