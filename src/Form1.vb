@@ -84,7 +84,7 @@ Public Class BaseModel
 
     Friend Sub Move()
         pos.X = CSng(pos.X + m_speed * Math.Cos(m_direction))
-        pos.Y = pos.Y + CSng(0)
+        pos.Y = pos.Y + 0
         pos.Z = CSng(pos.Z + m_speed * Math.Sin(m_direction))
         ' Move replaces the whole matrix with a pure translation, so any rotation set through the
         ' Matrix property is lost on the next frame.
@@ -133,7 +133,7 @@ Public Class BaseModel
 
             dev.Material = meshMaterial(i)
             dev.SetTexture(0, meshTexture(i))
-            CType(m_mesh, BaseMesh).DrawSubset(i)
+            m_mesh.DrawSubset(i)
         Next
 
     End Function
