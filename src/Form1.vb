@@ -285,7 +285,6 @@ Public Class Form1
 
     Public Sub OnResetDevice(ByVal sender As Object, ByVal e As EventArgs)
         Dim dev As Microsoft.DirectX.Direct3D.Device
-        Dim mtrlBuffer As ExtendedMaterial() = Nothing
         dev = CType(sender, Microsoft.DirectX.Direct3D.Device)
         ' Enable the Z-buffer
         dev.RenderState.ZBufferEnable = True
@@ -312,7 +311,6 @@ Public Class Form1
     ''' The camera stays fixed at (0,2,-2) and only turns to keep the plane in view.
     ''' </summary>
     Private Sub SetMatrices()
-        Dim t As Single = System.Environment.TickCount / 1000.0F
         'view transform
         dev.Transform.View = Microsoft.DirectX.Matrix.LookAtLH(New Vector3(0, 2, -2), meshPlane.Position, New Vector3(0, 1, 0))
         ' projection transform
