@@ -147,9 +147,9 @@ Public Class BaseModel
 
     Private m_speed As Single = 0
     ''' <summary>
-    ''' This is -pi/2: cos is about 0 and sin is -1, so positive speed moves the plane toward -Z.
+    ''' At -pi/2 cos is about 0 and sin is -1, so positive speed moves the plane toward -Z.
     ''' </summary>
-    Private m_direction As Single = -1.5707964!
+    Private m_direction As Single = CSng(-Math.PI / 2)
     Private deltaV As Single = 0.001
     Private Const max_speed As Single = 0.5F
     Private Const BrakeConst As Single = 1.09F
@@ -200,10 +200,9 @@ Public Class Form1
         InputDev.SetCooperativeLevel(Me, CooperativeLevelFlags.Exclusive Or CooperativeLevelFlags.Foreground)
         'Set the range of the joystick axes(the X/Y axes)
         For Each obj In InputDev.Objects
-            ' The low two bits of an object id carry its axis-type flags. Nonzero means an axis,
-            ' so buttons and POVs keep their default range.
-            Dim nobj As Integer = (obj.ObjectId And &H3)
-            If (&H0 <> nobj) Then
+            ' The axis-type flags of an object id are nonzero only for an axis, so buttons and POVs
+            ' keep their default range.
+            If (obj.ObjectId And ObjectTypeFlags.Axis) <> 0 Then
                 InputDev.Properties.SetRange(ParameterHow.ById, obj.ObjectId, New InputRange(-1000, +1000))
             End If
         Next

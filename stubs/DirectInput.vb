@@ -19,6 +19,10 @@ Namespace DirectInput
         Foreground = 2
     End Enum
 
+    <Flags> Public Enum ObjectTypeFlags
+        Axis = 3
+    End Enum
+
     Public Enum ParameterHow
         ById
     End Enum
